@@ -196,7 +196,7 @@ Imports JCS
             IO.Directory.SetAccessControl(path, directoryInfo)
             Return True
         Catch ex As Exception
-            MsgBox(ex)
+            MsgBox(ex.Message)
         End Try
         Return False
     End Function

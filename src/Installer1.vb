@@ -6,8 +6,8 @@ Imports JCS
 <System.ComponentModel.RunInstaller(True)> Public Class Installer1
     Inherits System.Configuration.Install.Installer
 
-    Private Declare Function AddFontResource Lib "gdi32" Alias "AddFontResourceA" (ByRef lpFileName As String) As Long
-    Private Declare Function RemoveFontResource Lib "gdi32" Alias "RemoveFontResourceA" (ByRef lpFileName As String) As Long
+    Private Declare Function AddFontResource Lib "gdi32" Alias "AddFontResourceA" (ByVal lpFileName As String) As Long
+    Private Declare Function RemoveFontResource Lib "gdi32" Alias "RemoveFontResourceA" (ByVal lpFileName As String) As Long
 
 #Region " Component Designer generated code "
 
@@ -87,6 +87,8 @@ Imports JCS
                                     My.Computer.FileSystem.CopyFile(SrcDir & "\Shruti.ttf", DestDir & "\Shruti.ttf")
                                 End If
                             Catch ex As Exception
+                                wCopy_Err = True
+                                Throw
                             End Try
 
                             Try
@@ -175,8 +177,11 @@ Imports JCS
         ProcessInfo.UseShellExecute = False
 
         Process = Process.Start(ProcessInfo)
-        Process.WaitForExit(Timeout)
-        ExitCode = Process.ExitCode
+        If Process.WaitForExit(Timeout) Then
+            ExitCode = Process.ExitCode
+        Else
+            ExitCode = -1
+        End If
         Process.Close()
 
         Return ExitCode
@@ -188,7 +193,7 @@ Imports JCS
             Dim identifier As New Security.Principal.SecurityIdentifier( _
         Security.Principal.WellKnownSidType.WorldSid, Nothing)
             directoryInfo.AddAccessRule(New Security.AccessControl.FileSystemAccessRule( _
-        identifier, Security.AccessControl.FileSystemRights.FullControl, _
+        identifier, Security.AccessControl.FileSystemRights.ReadAndExecute, _
         Security.AccessControl.InheritanceFlags.ContainerInherit Or
         Security.AccessControl.InheritanceFlags.ObjectInherit, _
         Security.AccessControl.PropagationFlags.None, _

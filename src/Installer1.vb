@@ -166,12 +166,12 @@ Imports JCS
 
         End Try
     End Sub
-    Public Shared Function ExecuteCommand(ByVal Command1 As String, ByVal Command2 As String, ByVal Timeout As Integer) As Integer
+    Public Shared Function ExecuteCommand(ByVal FileName As String, ByVal Arguments As String, ByVal Timeout As Integer) As Integer
         Dim ExitCode As Integer
         Dim ProcessInfo As ProcessStartInfo
         Dim Process As Process
 
-        ProcessInfo = New ProcessStartInfo(Command1, Command2)
+        ProcessInfo = New ProcessStartInfo(FileName, Arguments)
 
         ProcessInfo.CreateNoWindow = True
         ProcessInfo.UseShellExecute = False
